@@ -287,17 +287,17 @@ Public Class Form1
                                 Dim p As String() = trim8(line_p(1)).Split(",")
                                 If p.Length = 4 Then
                                     window_location_ok = 1
-                                    ptr = FindWindow(Nothing, Me.Text)
-                                    If ptr <> 0 Then
-                                        ' Positions at or below -10000 are skipped; Windows
-                                        ' reports about -32000 for a minimized window.
-                                        If Val(trim8(p(1))) > -10000 And Val(trim8(p(0))) > -10000 Then
-                                            Try
+                                    Try
+                                        ptr = FindWindow(Nothing, Me.Text)
+                                        If ptr <> 0 Then
+                                            ' Positions at or below -10000 are skipped; Windows
+                                            ' reports about -32000 for a minimized window.
+                                            If Val(trim8(p(1))) > -10000 And Val(trim8(p(0))) > -10000 Then
                                                 MoveWindow(ptr, Val(trim8(p(0))), Val(trim8(p(1))), Val(trim8(p(2))), Val(trim8(p(3))), 1)
-                                            Catch ex As Exception
-                                            End Try
+                                            End If
                                         End If
-                                    End If
+                                    Catch ex As Exception
+                                    End Try
                                 End If
                             Else
                                 ' Debug mode uses the full layout size, which equals MaximumSize.

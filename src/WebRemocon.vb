@@ -53,7 +53,7 @@ Public Class WebRemocon
 
     Private Function IsUnderWwwroot(filePath As String) As Boolean
         Try
-            Dim baseDir As String = Path.GetFullPath(If(_wwwroot.Length > 0, _wwwroot, "\")).TrimEnd("\"c) & "\"
+            Dim baseDir As String = Path.GetFullPath(If(_wwwroot.Length > 0, _wwwroot, "\")).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             Dim fullPath As String = Path.GetFullPath(filePath)
             Return fullPath.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception

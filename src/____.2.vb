@@ -80,7 +80,7 @@ Module 初期設定
         If S_wwwroot.Length = 0 Then
             Dim ppath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
             If ppath.Length > 0 Then
-                Dim i As Integer = ppath.LastIndexOf("\")
+                Dim i As Integer = ppath.LastIndexOf(Path.DirectorySeparatorChar)
                 If i >= 0 Then
                     ' Example: an executable at C:\app\x.exe gives C:\app\html, with no trailing
                     ' backslash.
@@ -93,4 +93,10 @@ Module 初期設定
         Return co
     End Function
 
+    ''' <summary>
+    ''' Makes the program's folder the current directory, which the relative file names resolve against.
+    ''' </summary>
+    Sub F_set_ppath4program()
+        Directory.SetCurrentDirectory(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location))
+    End Sub
 End Module

@@ -7,7 +7,7 @@ Module ライブラリ
     ''' </summary>
     Function check_date_same(d As Date, t As Date) As Integer
         check_date_same = 0
-        If Year(d) = Year(t) And Month(d) = Month(t) And Day(d) = Day(t) Then check_date_same = 1
+        If Year(d) = Year(t) And Month(d) = Month(t) And DateAndTime.Day(d) = DateAndTime.Day(t) Then check_date_same = 1
     End Function
     ''' <summary>
     ''' m = 0 gives one line, m = 1 turns line breaks into a literal \n, any other m keeps them;
@@ -279,5 +279,32 @@ Module ライブラリ
             ' 0) / 2 = 2. Empty s gives 0.
             count_str = Int(((html.Length - html.Replace(s, "").Length) / s.Length))
         End If
+    End Function
+    ''' <summary>
+    ''' 1 when the file exists, else 0.
+    ''' </summary>
+    Function file_exist(filename As String) As Integer
+        If System.IO.File.Exists(filename) Then Return 1
+        Return 0
+    End Function
+    Function file2str(filename As String, enc As String) As String
+        If file_exist(filename) = 0 Then Return ""
+        Return ReadAllTexts(filename, enc)
+    End Function
+    ''' <summary>
+    ''' The file's lines, or Nothing when the file is missing.
+    ''' </summary>
+    Function file2line(filename As String, enc As String) As String()
+        If file_exist(filename) = 0 Then Return Nothing
+        Return System.IO.File.ReadAllLines(filename, Encoding.GetEncoding(enc))
+    End Function
+    Sub str2file(filename As String, s As String, enc As String)
+        System.IO.File.WriteAllText(filename, s, Encoding.GetEncoding(enc))
+    End Sub
+    Function ReadAllTexts(filename As String, enc As String) As String
+        Return System.IO.File.ReadAllText(filename, Encoding.GetEncoding(enc))
+    End Function
+    Function ReadAllBytes(filename As String) As Byte()
+        Return System.IO.File.ReadAllBytes(filename)
     End Function
 End Module
