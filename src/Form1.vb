@@ -30,7 +30,8 @@ Public Class Form1
     ''' state.
     ''' </summary>
     Private Sub WebView21_clear()
-        NicoLastIndex = 0
+        NicoLastIndex = -1
+        NicoLastIndex_Log = -1
         NicoComments = Nothing
         TextBox2.Text = ""
         numstrs = ","
@@ -64,6 +65,9 @@ Public Class Form1
         ' once per 60-second timeout.
         If ((unixtime - WebView21_last_access) > 60) And WebView21_last_access > 0 Then
             WebView21_last_access = 0
+            ' Forgets the live page too, so the next request for the same channel opens it again.
+            WebView21_URL = ""
+            WebView21_URL_last = ""
             WebView21_clear()
             Me.WebView21.NavigateToString("<html><body>待機中</body><html")
         End If
@@ -71,9 +75,8 @@ Public Class Form1
         ' Only comments stamped within the last 10 seconds are logged.
         Dim checktime As Integer = time2unix(Now) - 10
         If NicoComments IsNot Nothing Then
-            Dim idx As Integer = 0
-            ' Zero means nothing logged yet, so index 0 is scanned again.
-            If NicoLastIndex_Log > 0 Then idx = NicoLastIndex_Log + 1
+            ' -1 means nothing logged yet.
+            Dim idx As Integer = NicoLastIndex_Log + 1
             If NicoComments.Length > idx Then
                 For i As Integer = idx To NicoComments.Length - 1
                     If NicoComments(i).utime >= checktime Then

@@ -521,8 +521,7 @@ Public Class WebRemocon
             Dim old_jk_sub As String = "N_jk" & NicoChannel.ToString & "_" & Now_cstr.ToString("yyMMdd")
             Dim Copy_Start_time As Integer = (time2unix(Now) - 10)
             If NicoComments Is Nothing = False Then
-                Dim mwk1 As Integer = 0
-                If NicoLastIndex > 0 Then mwk1 = NicoLastIndex + 1
+                Dim mwk1 As Integer = NicoLastIndex + 1
                 If NicoComments.Length > mwk1 Then
                     Try
                         For mwk As Integer = mwk1 To NicoComments.Length - 1

@@ -78,8 +78,8 @@ Module 共通変数
     Public officialCH() As officialCHstructure
 
     Public jk_urls() As jkurlsstructure
-    Public NicoLastIndex As Integer = 0 '一度書き込んだIndex(Num)以降で書き込む Index(Num)はjkから入手したドキュメント内部のkn属性などの値を使う
-    Public NicoLastIndex_Log As Integer = 0 '一度書き込んだIndex(Num)以降で書き込む Index(Num)はjkから入手したドキュメント内部のkn属性などの値を使う
+    Public NicoLastIndex As Integer = -1 '一度書き込んだIndex(Num)以降で書き込む Index(Num)はjkから入手したドキュメント内部のkn属性などの値を使う
+    Public NicoLastIndex_Log As Integer = -1 '一度書き込んだIndex(Num)以降で書き込む Index(Num)はjkから入手したドキュメント内部のkn属性などの値を使う
     Public NicoOpenTime As Integer = 0
 
     '公式放送の情報

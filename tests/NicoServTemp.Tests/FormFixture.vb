@@ -10,6 +10,7 @@ Public Class FormFixture
     Implements IDisposable
 
     Public Form As NicoServTemp.Form1
+    Public IdlePageShown As Boolean
 
     Public Sub New()
         F_set_ppath4program()
@@ -25,6 +26,8 @@ Public Class FormFixture
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
         Assert.True(shown.Wait(60000), "Form1 did not show")
+        WaitFor(Function() WebView21_html.Contains("待機中"), "the idle page")
+        IdlePageShown = True
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -18,7 +18,7 @@ Public Class StartTests
         Assert.Equal(19, officialCH.Length)
         FormFixture.WaitFor(Function() fx.Form.ClientSize.Height <= 32, "the compact window")
         Assert.Equal(480, fx.Form.Width)
-        FormFixture.WaitFor(Function() WebView21_html.Contains("待機中"), "the idle page")
+        Assert.True(fx.IdlePageShown)
         Assert.Contains("HTTPサーバーを起動しました", FormFixture.GetText("http://127.0.0.1:40025/WI_SHOW_LOG.html"))
     End Sub
 End Class
