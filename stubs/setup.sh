@@ -7,7 +7,7 @@
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 need=""
-for p in mono-complete ca-certificates-mono xvfb xauth curl socat openssl; do
+for p in mono-complete ca-certificates-mono xvfb xauth openbox curl socat openssl; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
