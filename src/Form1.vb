@@ -72,6 +72,11 @@ Public Class Form1
             Me.WebView21.NavigateToString("<html><body>待機中</body><html")
         End If
         WebView21_Get_html()
+        If NicoPostComment.Length > 0 Then
+            Dim post As String = NicoPostComment
+            NicoPostComment = ""
+            Post_comments(post)
+        End If
         ' Only comments stamped within the last 10 seconds are logged.
         Dim checktime As Integer = time2unix(Now) - 10
         If NicoComments IsNot Nothing Then

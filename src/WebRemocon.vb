@@ -490,7 +490,9 @@ Public Class WebRemocon
     End Function
 
     Public Function WI_TVT_POST_CHAT(temp As String) As String
-        Return "failed"
+        ' Timer1_Tick posts it through the open page.
+        NicoPostComment = temp
+        Return ""
 
     End Function
     Private Function fsid2jknum(fsid_str As String) As Integer

@@ -19,6 +19,8 @@ Module 共通変数
     Public WebView21_URL_last As String = ""
     Public WebView21_html As String = ""
     Public WebView21_last_access As Integer = 0
+    'WI_TVT_POST_CHATで受け取り、投稿を待つコメント
+    Public NicoPostComment As String = ""
 
     'ニコニコ実況関連
     Public NicoComments_JK As Integer = 0

@@ -17,6 +17,7 @@ Public Class FormFixture
         For Each f As String In {"NicoServTemp.ini", "official_jk.txt", "window_status.txt", "NicoServTemp.log"}
             File.Delete(f)
         Next
+        NicoChannel = 0 ' as at the program's start; other tests set it
         Dim shown As New ManualResetEventSlim()
         Dim ui As New Thread(Sub()
                                  Form = New NicoServTemp.Form1()
@@ -25,7 +26,7 @@ Public Class FormFixture
                              End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
-        Assert.True(shown.Wait(60000), "Form1 did not show")
+        Assert.True(shown.Wait(60000), "Form1 did not show: " & log1.Substring(Math.Max(0, log1.Length - 600)))
         WaitFor(Function() WebView21_html.Contains("待機中"), "the idle page")
         IdlePageShown = True
     End Sub
