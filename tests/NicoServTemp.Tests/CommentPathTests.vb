@@ -34,7 +34,7 @@ Public Class CommentPathTests
         PostToLive("一つ目" & tag)
         PostToLive("二つ目" & tag)
         Dim replies As String = AskUntil("一つ目" & tag, "二つ目" & tag)
-        Dim m As Match = Regex.Match(replies, "<chat thread=""N_jk1_\d{6}"" no=""(\d+)"" vpos=""\d+"" date=""\d+"" mail=""184"" user_id=""N\d+"" anonymity=""1"">一つ目" & tag & "</chat>\r\n<chat [^>]*no=""(\d+)""[^>]*>二つ目" & tag & "</chat>")
+        Dim m As Match = Regex.Match(replies, "<chat thread=""N_jk1_\d{6}"" no=""(\d+)"" vpos=""\d+"" date=""\d+"" mail=""184"" user_id=""N\d+"" anonymity=""1"">一つ目" & tag & "</chat>[\r\n]+<chat [^>]*no=""(\d+)""[^>]*>二つ目" & tag & "</chat>")
         Assert.True(m.Success, replies)
         Assert.Equal(CInt(m.Groups(1).Value) + 1, CInt(m.Groups(2).Value))
 
