@@ -31,6 +31,8 @@ Namespace Microsoft.Web.WebView2.Core
         Private ReadOnly _owner As WinForms.WebView2
         Private _url As String = Nothing
         Private _html As String = ""
+        Private _reading As Task(Of String)
+        Private _readingUrl As String
 
         Friend Sub New(owner As WinForms.WebView2)
             _owner = owner
@@ -46,17 +48,12 @@ Namespace Microsoft.Web.WebView2.Core
         Public Sub Navigate(uri As String)
             _url = uri
             Dim ctx As SynchronizationContext = SynchronizationContext.Current
-            Task.Run(Sub()
-                         Dim status As CoreWebView2WebErrorStatus = CoreWebView2WebErrorStatus.Unknown
-                         Dim ok As Boolean = True
-                         Try
-                             Document()
-                         Catch ex As WebException
-                             ok = False
-                             If ex.Response Is Nothing Then status = CoreWebView2WebErrorStatus.CannotConnect
-                         End Try
-                         _owner.RaiseCompleted(ctx, New CoreWebView2NavigationCompletedEventArgs(ok, status))
-                     End Sub)
+            Document().ContinueWith(Sub(t)
+                                        Dim status As CoreWebView2WebErrorStatus = CoreWebView2WebErrorStatus.Unknown
+                                        Dim ex As WebException = TryCast(t.Exception?.InnerException, WebException)
+                                        If ex IsNot Nothing AndAlso ex.Response Is Nothing Then status = CoreWebView2WebErrorStatus.CannotConnect
+                                        _owner.RaiseCompleted(ctx, New CoreWebView2NavigationCompletedEventArgs(Not t.IsFaulted, status))
+                                    End Sub)
         End Sub
 
         Friend Sub LoadString(html As String, ctx As SynchronizationContext)
@@ -67,19 +64,28 @@ Namespace Microsoft.Web.WebView2.Core
 
         ''' <summary>
         ''' The current document: a page loaded from a URL is read again from its server, as the
-        ''' page's own scripts keep it current.
+        ''' page's own scripts keep it current. The read holds no thread while it waits, and calls
+        ''' that come while one is under way share it.
         ''' </summary>
-        Friend Function Document() As String
+        Friend Function Document() As Task(Of String)
             Dim url As String = _url
-            If url IsNot Nothing Then
-                Using wc As New WebClient()
-                    wc.Encoding = Encoding.UTF8
-                    Dim html As String = wc.DownloadString(url)
-                    If url Is _url Then _html = html
-                    Return html
-                End Using
-            End If
-            Return _html
+            If url Is Nothing Then Return Task.FromResult(_html)
+            SyncLock Me
+                If _reading Is Nothing OrElse _reading.IsCompleted OrElse _readingUrl IsNot url Then
+                    _readingUrl = url
+                    _reading = Read(url)
+                End If
+                Return _reading
+            End SyncLock
+        End Function
+
+        Private Async Function Read(url As String) As Task(Of String)
+            Using wc As New WebClient()
+                wc.Encoding = Encoding.UTF8
+                Dim html As String = Await wc.DownloadStringTaskAsync(url).ConfigureAwait(False)
+                If url Is _url Then _html = html
+                Return html
+            End Using
         End Function
     End Class
 End Namespace
@@ -120,7 +126,7 @@ Namespace Microsoft.Web.WebView2.WinForms
         Public Function ExecuteScriptAsync(script As String) As Task(Of String)
             If CoreWebView2 Is Nothing Then Throw New InvalidOperationException("CoreWebView2 is not initialized.")
             If script.Trim() = "document.documentElement.outerHTML;" Then
-                Return Task.Run(Function() ToJsonString(CoreWebView2.Document()))
+                Return CoreWebView2.Document().ContinueWith(Function(t) ToJsonString(t.Result))
             End If
             Console.WriteLine(script)
             Return Task.FromResult("null")

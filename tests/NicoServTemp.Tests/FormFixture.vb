@@ -19,14 +19,20 @@ Public Class FormFixture
         Next
         NicoChannel = 0 ' as at the program's start; other tests set it
         Dim shown As New ManualResetEventSlim()
+        Dim failure As Exception = Nothing
         Dim ui As New Thread(Sub()
-                                 Form = New NicoServTemp.Form1()
-                                 AddHandler Form.Shown, Sub() shown.Set()
-                                 Application.Run(Form)
+                                 Try
+                                     Form = New NicoServTemp.Form1()
+                                     AddHandler Form.Shown, Sub() shown.Set()
+                                     Application.Run(Form)
+                                 Catch ex As Exception
+                                     failure = ex
+                                     shown.Set()
+                                 End Try
                              End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
-        Assert.True(shown.Wait(60000), "Form1 did not show: " & log1.Substring(Math.Max(0, log1.Length - 600)))
+        Assert.True(shown.Wait(60000) AndAlso failure Is Nothing, "Form1 did not show: " & failure?.ToString() & log1.Substring(Math.Max(0, log1.Length - 600)))
         WaitFor(Function() WebView21_html.Contains("待機中"), "the idle page")
         IdlePageShown = True
     End Sub
