@@ -175,6 +175,8 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        ' Mono raises Shown even after Form1_Load has closed the form (a second start).
+        If IsDisposed Then Return
         StartHttpServer()
         log1write("HTTPサーバーを起動しました。port:" & S_wwwport.ToString())
         refresh_UserAgent_auto()
