@@ -237,7 +237,7 @@ Public Class WebRemocon
 
                         Select Case whatAreYou_temp '関数の名前
                             Case "WI_SHOW_LOG"
-                                WI_temp = WI_SHOW_LOG()
+                                If IsLocalIP(RemoteIP) = 1 Then WI_temp = WI_SHOW_LOG() Else WI_temp = "failed"
                                 WI_NOT_DISPOSE = 1
                             Case "WI_TVT_GET_NICO_COMMENTS"
                                 If IsLocalIP(RemoteIP) = 1 Then WI_temp = WI_TVT_GET_NICO_COMMENTS(temp) Else WI_temp = "failed"

@@ -39,12 +39,21 @@ Public Class WebRemoconTests
     End Sub
 
     <Fact>
-    Public Sub ShowLogReturnsTheLog()
+    Public Sub ShowLogReturnsTheLogToLocalClientsOnly()
         Dim w As New WebRemocon("", 40032)
         w.Web_Start()
         Try
             log1write("ログ確認用の行")
             Assert.Contains("ログ確認用の行", Fetch("http://127.0.0.1:40032/WI_SHOW_LOG.html", ""))
+            ' 127.0.0.2 is not a local address to IsLocalIP.
+            Using c As New Sockets.TcpClient(New IPEndPoint(IPAddress.Parse("127.0.0.2"), 0))
+                c.Connect("127.0.0.1", 40032)
+                Dim ask As Byte() = Encoding.ASCII.GetBytes("GET /WI_SHOW_LOG.html HTTP/1.0" & vbCrLf & "Host: 127.0.0.1" & vbCrLf & vbCrLf)
+                c.GetStream().Write(ask, 0, ask.Length)
+                Dim reply As String = New StreamReader(c.GetStream(), Encoding.UTF8).ReadToEnd()
+                Assert.Contains("failed", reply)
+                Assert.DoesNotContain("ログ確認用の行", reply)
+            End Using
         Finally
             w.requestStop()
         End Try
