@@ -121,7 +121,7 @@ Friend Module パターンマッチ
             key_str = key_str.Replace(" or ", " OR ")
             If key_str.IndexOf(" OR ") >= 0 Then  'ORで連結された単語群の集合なら
                 OKF = 1
-                keywords = key_str.Split(" ")
+                keywords = key_str.Split(New String() {" OR "}, StringSplitOptions.RemoveEmptyEntries)
                 For j = 0 To keywords.Length - 1
                     If keywords(j).IndexOf(" ") >= 0 Then '間にスペースがある
                         i = -1

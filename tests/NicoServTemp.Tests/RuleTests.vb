@@ -5,6 +5,8 @@ Public Class RuleTests
         Assert.Equal(0, M_is_match("ニコニコ実況 NHK総合", "NHK BS1"))
         Assert.Equal(1, M_is_match("BSTBS 実況", "BS-TBS or BSTBS"))
         Assert.Equal(0, M_is_match("BSフジ 実況", "BS-TBS or BSTBS"))
+        Assert.Equal(0, M_is_match("WORLD 実況", "BS-TBS or BSTBS"))
+        Assert.Equal(0, M_is_match("BSフジ 実況", "or BSTBS"))
         Assert.Equal(1, M_is_match("NHK BS1 実況", "BS1 not (BS11 or BS12)"))
         Assert.Equal(0, M_is_match("BS11 実況", "BS1 not (BS11 or BS12)"))
         Assert.Equal(0, M_is_match("BS12 実況", "BS1 not (BS11 or BS12)"))
