@@ -56,7 +56,7 @@ Friend Module パターンマッチ
         ' empty, so the positive side matches all.
         Dim p As Integer = key_str.IndexOf(" NOT ")
         If p >= 0 Then
-            okotowari = key_str.Substring(p + 4)
+            okotowari = key_str.Substring(p + 4).Replace(" NOT ", " ")
             If p > 0 Then
                 key_str = key_str.Substring(0, p + 1)
             Else
@@ -70,7 +70,7 @@ Friend Module パターンマッチ
         End If
         If i = 1 And okotowari.Length > 0 Then
             If okotowari.IndexOf(" OR ") >= 0 Then
-                Dim arr() As String = okotowari.Split(" ")
+                Dim arr() As String = Trim(okotowari).Split(New String() {" OR "}, StringSplitOptions.None)
                 Dim night As Integer = 0
                 For k = 0 To arr.Length - 1
                     If arr(k).IndexOf(" ") >= 0 Then 'ANDで連結されているならエラー
