@@ -62,9 +62,9 @@ Module ライブラリ
         '文字列の数を返す
         countstr = 0
         Dim pos As Integer = html.IndexOf(s)
-        Do While pos > 0
+        Do While pos >= 0 And s.Length > 0
             countstr = countstr + 1
-            pos = html.IndexOf(s, pos + 2)
+            pos = html.IndexOf(s, pos + s.Length)
         Loop
     End Function
     ''' <summary>
