@@ -462,7 +462,7 @@ Module モジュール_ニコニコ実況
                     If jk_url.Length > 0 And Hour(NowTime) = 4 Then
                         Dim sTitle As String = get_html_by_HttpWebRequest(jk_url, "UTF-8", UserAgent_auto)
                         Dim tmp As String = Year(NowTime).ToString & "年" & Month(NowTime).ToString & "月" & DateAndTime.Day(NowTime).ToString & "日"
-                        If sTitle < tmp Then
+                        If sTitle.IndexOf(tmp) < 0 Then
                             log1write("【エラー】本日のスレッドではありません。" & jk_url)
                             jk_url = ""
                         End If
@@ -476,7 +476,7 @@ Module モジュール_ニコニコ実況
                     If jk_url.Length > 0 And Hour(NowTime) = 4 Then
                         Dim sTitle As String = get_html_by_HttpWebRequest(jk_url, "UTF-8", UserAgent_auto)
                         Dim tmp As String = Year(NowTime).ToString & "年" & Month(NowTime).ToString & "月" & DateAndTime.Day(NowTime).ToString & "日"
-                        If sTitle < tmp Then
+                        If sTitle.IndexOf(tmp) < 0 Then
                             log1write("【エラー】本日のスレッドではありません。" & jk_url)
                             jk_url = ""
                         End If

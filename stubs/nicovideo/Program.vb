@@ -125,9 +125,10 @@ Module Program
         Return sb.Append("</body></html>").ToString()
     End Function
 
-    ''' <summary>The live's page: its open time, its newest 20 comments and, when logged in, the comment form.</summary>
+    ''' <summary>The live's page: its title with today's date (Japan time), as each day's thread has, its open time, its newest 20 comments and, when logged in, the comment form.</summary>
     Private Function WatchPage(l As Live) As String
-        Dim sb As New StringBuilder("<!DOCTYPE html><html><head><title>" & H(l.Title) & " - ニコニコ生放送</title></head><body>")
+        Dim day As String = DateTimeOffset.UtcNow.ToOffset(TimeSpan.FromHours(9)).ToString("yyyy年M月d日")
+        Dim sb As New StringBuilder("<!DOCTYPE html><html><head><title>" & H(l.Title) & " " & day & " - ニコニコ生放送</title></head><body>")
         sb.Append("<script id=""embedded-data"" data-props=""" & H("{""program"":{""nicoliveProgramId"":""" & l.Id & """,""openTime"":" & openTime & ",""status"":""" & l.Status & """}}") & """></script>")
         sb.Append("<div class=""___comment-data-grid___g1"">")
         SyncLock l.Comments
