@@ -453,10 +453,10 @@ Public Class Form1
         If check_WebView21_status_count > 0 Then
             check_WebView21_status_count -= 1
             If check_WebView21_status_count = 0 Then
-                ' While the page still ends in "</script></body>" it counts as not loaded. The
-                ' check repeats every 5 ticks and gives up after 20 tries, about 20 seconds,
-                ' setting the count to -1 (idle).
-                If WebView21_html.IndexOf("</script></body>") > 0 Then
+                ' While the page still ends in "</script></body>" (each "<" serialized as \u003C), it
+                ' counts as not loaded. The check repeats every 5 ticks and gives up after 20 tries,
+                ' about 20 seconds, setting the count to -1 (idle).
+                If WebView21_html.IndexOf("\u003C/script>\u003C/body>") > 0 Then
                     'ページがロードされるまで
                     check_WebView21_status_count = 5
                     check_WebView21_status_err += 1
