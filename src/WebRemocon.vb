@@ -396,6 +396,12 @@ Public Class WebRemocon
         Dim RetValue As Integer = 0
         Dim wk As Integer = 0
         If domainstr.Length > 0 Then
+            'IPv6のループバックとIPv4射影アドレスはIPv4として判定
+            Dim ip As IPAddress = Nothing
+            If IPAddress.TryParse(domainstr, ip) AndAlso ip.AddressFamily = Sockets.AddressFamily.InterNetworkV6 Then
+                If ip.IsIPv4MappedToIPv6 Then domainstr = ip.MapToIPv4().ToString()
+                If ip.Equals(IPAddress.IPv6Loopback) Then domainstr = "127.0.0.1"
+            End If
             '20220114 ポート番号に対応
             Dim a() As String = domainstr.Split(":")
             domainstr = a(0)

@@ -62,10 +62,10 @@ Public Class WebRemoconTests
     <Fact>
     Public Sub IsLocalIPAcceptsOnlyLoopbackAndPrivateV4()
         Dim w As New WebRemocon("", 0)
-        For Each ip As String In {"127.0.0.1", "127.0.0.1:8080", "10.1.2.3", "172.16.0.1", "172.31.255.1", "192.168.0.9"}
+        For Each ip As String In {"127.0.0.1", "127.0.0.1:8080", "10.1.2.3", "172.16.0.1", "172.31.255.1", "192.168.0.9", "::1", "::ffff:192.168.0.9"}
             Assert.Equal(1, w.IsLocalIP(ip))
         Next
-        For Each ip As String In {"", "127.0.0.2", "172.15.0.1", "172.32.0.1", "192.169.0.1", "8.8.8.8", "::1", "a.b.c.d", "localhost"}
+        For Each ip As String In {"", "127.0.0.2", "172.15.0.1", "172.32.0.1", "192.169.0.1", "8.8.8.8", "::ffff:8.8.8.8", "::2", "a.b.c.d", "localhost"}
             Assert.Equal(0, w.IsLocalIP(ip))
         Next
     End Sub
