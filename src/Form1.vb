@@ -30,11 +30,13 @@ Public Class Form1
     ''' state.
     ''' </summary>
     Private Sub WebView21_clear()
-        NicoLastIndex = -1
-        NicoLastIndex_Log = -1
-        NicoComments = Nothing
+        SyncLock NicoComments_lock
+            NicoLastIndex = -1
+            NicoLastIndex_Log = -1
+            NicoComments = Nothing
+            numstrs = ","
+        End SyncLock
         TextBox2.Text = ""
-        numstrs = ","
 
         NicoChannel = 0
         NicoComments_JK = 0
@@ -398,6 +400,7 @@ Public Class Form1
                 End If
                 If NicoCommentsBuffer IsNot Nothing Then
                     Array.Sort(NicoCommentsBuffer)
+                    SyncLock NicoComments_lock
                     Dim NicoCommentsCount As Integer = 0
                     If NicoComments IsNot Nothing Then NicoCommentsCount = NicoComments.Length
                     For Each c2 As NicoCommentsStructure In NicoCommentsBuffer
@@ -413,6 +416,7 @@ Public Class Form1
                             If numstrs.Length > 200 Then numstrs = numstrs.Substring(numstrs.Length - 150)
                         End If
                     Next
+                    End SyncLock
                 End If
                 m1 = s.IndexOf("\u003Cdiv class=\""___table-row___", m1 + 1)
             End While

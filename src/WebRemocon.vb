@@ -528,6 +528,7 @@ Public Class WebRemocon
             'チャンネル変更でない時
             Dim old_jk_sub As String = "N_jk" & NicoChannel.ToString & "_" & Now_cstr.ToString("yyMMdd")
             Dim Copy_Start_time As Integer = (time2unix(Now) - 10)
+            SyncLock NicoComments_lock
             If NicoComments Is Nothing = False Then
                 Dim mwk1 As Integer = NicoLastIndex + 1
                 If NicoComments.Length > mwk1 Then
@@ -561,6 +562,7 @@ Public Class WebRemocon
                 End If
 
             End If
+            End SyncLock
 
         End If
 

@@ -47,6 +47,8 @@ Module 共通変数
     ''' Nothing until filled, so callers must test for Nothing before using Length.
     ''' </summary>
     Public NicoComments() As NicoCommentsStructure = Nothing
+    '収集スレッド、HTTPスレッドとWebView21_clearがNicoComments、NicoLastIndex、既読番号を同時に書き換えないためのロック
+    Public ReadOnly NicoComments_lock As New Object()
     ''' <summary>
     ''' CompareTo orders by Num, so Array.Sort sorts by Num; comparing with any other type throws.
     ''' </summary>
