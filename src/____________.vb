@@ -84,7 +84,7 @@ Module モジュール_ニコニコ実況
                 s &= "9" & vbTab & "TOKYO MX" & vbTab & "MX" & vbTab & "1" & vbTab & "ch2646485" & vbCrLf
                 str2file(ch_fname, s, "UTF-8")
             End If
-            If s.IndexOf("テレ玉") < 0 And s.IndexOf("テレビ埼玉") < 0 And s.IndexOf("TVK") < 0 Then
+            If s.IndexOf("テレ玉") < 0 And s.IndexOf("テレビ埼玉") < 0 Then
                 s &= "10" & vbTab & "テレ玉" & vbTab & "テレ玉" & vbTab & "0" & vbTab & "co5253063" & vbCrLf
                 str2file(ch_fname, s, "UTF-8")
             End If
