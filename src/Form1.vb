@@ -166,6 +166,7 @@ Public Class Form1
             ' Clearing close2min lets FormClosing run the real shutdown instead of minimizing.
             close2min = 0
             Me.Close()
+            Exit Sub
         End If
 
         F_set_ppath4program()
@@ -220,7 +221,8 @@ Public Class Form1
 
             End If
             F_set_ppath4program()
-            str2file(AppName + ".log", log1, "shift_jis")
+            ' Like window_status.txt, the log is written only by an instance that started.
+            If start_ok = 1 Then str2file(AppName + ".log", log1, "shift_jis")
             F_window_location_write()
         End If
     End Sub
