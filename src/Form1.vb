@@ -262,8 +262,8 @@ Public Class Form1
         If start_ok = 1 Then
             Dim st As String = ""
             If me_width > 0 And me_height > 0 Then
-                ' Example: left 100, top 50, size 480x70 writes "window_location = 100,50,479,69".
-                st = "window_location = " & me_left & "," & me_top & "," & me_width - 1 & "," & me_height - 1 & vbNewLine
+                ' Example: left 100, top 50, size 480x70 writes "window_location = 100,50,480,70".
+                st = "window_location = " & me_left & "," & me_top & "," & me_width & "," & me_height & vbNewLine
             End If
             ' With no known size, the location already saved in the file is kept.
             If st.Length = 0 Then
