@@ -44,9 +44,9 @@ Public Class Form1
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         Dim t As DateTime = Now
         Dim unixtime As Integer = time2unix(t)
-        If firsttime = 1 Then
+        If firstTime = 1 Then
             If WindowState <> FormWindowState.Minimized Then
-                firsttime = 0
+                firstTime = 0
                 Me.Height = 76
                 ' Shrinks the window one pixel at a time until the client area is 32 pixels high,
                 ' which is the compact mode that check_WebView21_status pins the comment box into.
@@ -131,20 +131,20 @@ Public Class Form1
             End If
 
         End If
-        If log1 <> log1_dummy Then
+        If log1 <> log1_shown Then
             ' The text boxes refresh only when visible at full width; the dummy copy is left
             ' unchanged, so a pending update is applied later.
             If Me.WindowState <> FormWindowState.Minimized And Me.Width > 1000 Then
-                log1_dummy = log1
+                log1_shown = log1
                 TextBox1.SuspendLayout()
                 TextBox1.Text = ""
                 TextBox1.AppendText(log1)
                 TextBox1.ResumeLayout()
             End If
         End If
-        If log2 <> log2_dummy Then
+        If log2 <> log2_shown Then
             If Me.WindowState <> FormWindowState.Minimized And Me.Width > 1000 Then
-                log2_dummy = log2
+                log2_shown = log2
                 TextBox2.SuspendLayout()
                 TextBox2.Text = ""
                 TextBox2.AppendText(log2)
@@ -275,7 +275,7 @@ Public Class Form1
                     st = st & "window_location = " & line & vbNewLine
                 End If
             End If
-            st += "firstTime=" + firsttime.ToString() + vbNewLine
+            st += "firstTime=" + firstTime.ToString() + vbNewLine
             str2file("window_status.txt", st, "shift_jis")
         End If
     End Sub
@@ -319,7 +319,7 @@ Public Class Form1
                                 Me.Height = 786
                             End If
                         Case "firstTime"
-                            firsttime = Val(line_p(1))
+                            firstTime = Val(line_p(1))
                     End Select
                 End If
             Next

@@ -1,6 +1,6 @@
 Module ログ
     Public log1 As String = ""
-    Public log1_dummy As String = log1
+    Public log1_shown As String = log1
     Public log1_size As Integer = 100000
     Dim log1_delm As String = ""
     Dim word_old As String = ""
@@ -35,7 +35,7 @@ Module ログ
 
 
     Public log2 As String = ""
-    Public log2_dummy As String = log2
+    Public log2_shown As String = log2
     Public log2_size As Integer = 10000 '状況に関係なくサイズ固定
     Dim log2_delm As String = ""
     ''' <summary>

@@ -71,14 +71,14 @@ Friend Module パターンマッチ
         If i = 1 And okotowari.Length > 0 Then
             If okotowari.IndexOf(" OR ") >= 0 Then
                 Dim arr() As String = Trim(okotowari).Split(New String() {" OR "}, StringSplitOptions.None)
-                Dim night As Integer = 0
+                Dim and_joined As Integer = 0
                 For k = 0 To arr.Length - 1
                     If arr(k).IndexOf(" ") >= 0 Then 'ANDで連結されているならエラー
-                        night = 1
+                        and_joined = 1
                         Exit For
                     End If
                 Next
-                If night = 0 Then
+                If and_joined = 0 Then
                     ' "NOT b OR c" is checked as b AND c, so a title is excluded only when all the
                     ' listed words appear.
                     okotowari = " " & Trim(okotowari.Replace(" OR ", " AND ")) & " "

@@ -538,13 +538,13 @@ Public Class WebRemocon
 
                                 Dim vpos As String = "0"
                                 If NicoOpenTime > 0 Then
-                                    Dim msutyped As String = Int(Now_cstr.Millisecond / 10).ToString
-                                    If msutyped.Length >= 3 Then
-                                        msutyped = msutyped.Substring(0, 2)
-                                    ElseIf msutyped.Length = 1 Then
-                                        msutyped = "0" & msutyped
+                                    Dim centiseconds As String = Int(Now_cstr.Millisecond / 10).ToString
+                                    If centiseconds.Length >= 3 Then
+                                        centiseconds = centiseconds.Substring(0, 2)
+                                    ElseIf centiseconds.Length = 1 Then
+                                        centiseconds = "0" & centiseconds
                                     End If
-                                    vpos = (NicoComments(mwk).utime - NicoOpenTime - 1).ToString & msutyped
+                                    vpos = (NicoComments(mwk).utime - NicoOpenTime - 1).ToString & centiseconds
                                 Else
                                     log1write("【エラー】【ニコ生】動画の開始日時が不明です")
                                 End If

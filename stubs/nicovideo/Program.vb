@@ -97,30 +97,30 @@ Module Program
         Return s.Replace("\", "\\").Replace("""", "\""").Replace("/", "\/")
     End Function
 
-    Private Function H(s As String) As String
+    Private Function HtmlEncode(s As String) As String
         Return WebUtility.HtmlEncode(s)
     End Function
 
     ''' <summary>A program card for each on-air live whose title holds every word of the keyword, newest first.</summary>
     Private Function Search(keyword As String) As String
         Dim words As String() = keyword.Replace("　", " ").Split(" "c, StringSplitOptions.RemoveEmptyEntries)
-        Dim sb As New StringBuilder("<!DOCTYPE html><html><head><title>" & H(keyword) & "の検索結果 - ニコニコ生放送</title></head><body><main class=""___search-page___s1""><h1>検索結果</h1><ul class=""___program-card-list___s2"">")
+        Dim sb As New StringBuilder("<!DOCTYPE html><html><head><title>" & HtmlEncode(keyword) & "の検索結果 - ニコニコ生放送</title></head><body><main class=""___search-page___s1""><h1>検索結果</h1><ul class=""___program-card-list___s2"">")
         For Each l As Live In lives.Where(Function(x) x.Status = "onair" AndAlso words.All(Function(w) x.Title.Contains(w)))
             Dim link As String = If(l.Provider.StartsWith("ch"), "https://ch.nicovideo.jp/" & l.Provider, "https://com.nicovideo.jp/community/" & l.Provider)
             Dim name As String = If(Rows("channel").Concat(Rows("community")).FirstOrDefault(Function(r) r(1) = l.Provider)?(3), l.Provider)
-            sb.Append("<li class=""___program-card___c1""><a href=""https://live.nicovideo.jp/watch/" & l.Id & """ title=""" & H(l.Title) & """>" & H(l.Title) & "</a>")
+            sb.Append("<li class=""___program-card___c1""><a href=""https://live.nicovideo.jp/watch/" & l.Id & """ title=""" & HtmlEncode(l.Title) & """>" & HtmlEncode(l.Title) & "</a>")
             sb.Append("<span class=""___status-label-live___c2"">LIVE</span>")
-            sb.Append("<a class=""___program-card-provider-name-link___c3"" href=""" & link & """><span class=""___program-card-provider-name-link___c3"">" & H(name) & "</span></a></li>")
+            sb.Append("<a class=""___program-card-provider-name-link___c3"" href=""" & link & """><span class=""___program-card-provider-name-link___c3"">" & HtmlEncode(name) & "</span></a></li>")
         Next
         Return sb.Append("</ul></main></body></html>").ToString()
     End Function
 
     ''' <summary>A channel's jk page: its lives, each a live-title block.</summary>
     Private Function JkPage(ch As String()) As String
-        Dim sb As New StringBuilder("<html><head><title>ニコニコ実況 " & H(ch(3)) & "</title></head><body>")
+        Dim sb As New StringBuilder("<html><head><title>ニコニコ実況 " & HtmlEncode(ch(3)) & "</title></head><body>")
         For Each l As Live In lives.Where(Function(x) x.Provider = ch(1))
             sb.Append("<h2 class=""live-title""><span class=""" & l.Status & """>" & If(l.Status = "onair", "放送中", "終了") & "</span> ")
-            sb.Append("<a href=""https://live.nicovideo.jp/watch/" & l.Id & """>" & H(l.Title) & "</a></h2><p class=""description"">" & H(l.Title) & "</p>")
+            sb.Append("<a href=""https://live.nicovideo.jp/watch/" & l.Id & """>" & HtmlEncode(l.Title) & "</a></h2><p class=""description"">" & HtmlEncode(l.Title) & "</p>")
         Next
         Return sb.Append("</body></html>").ToString()
     End Function
@@ -128,12 +128,12 @@ Module Program
     ''' <summary>The live's page: its title with today's date (Japan time), as each day's thread has, its open time, its newest 20 comments and, when logged in, the comment form.</summary>
     Private Function WatchPage(l As Live) As String
         Dim day As String = DateTimeOffset.UtcNow.ToOffset(TimeSpan.FromHours(9)).ToString("yyyy年M月d日")
-        Dim sb As New StringBuilder("<!DOCTYPE html><html><head><title>" & H(l.Title) & " " & day & " - ニコニコ生放送</title></head><body>")
-        sb.Append("<script id=""embedded-data"" data-props=""" & H("{""program"":{""nicoliveProgramId"":""" & l.Id & """,""openTime"":" & openTime & ",""status"":""" & l.Status & """}}") & """></script>")
+        Dim sb As New StringBuilder("<!DOCTYPE html><html><head><title>" & HtmlEncode(l.Title) & " " & day & " - ニコニコ生放送</title></head><body>")
+        sb.Append("<script id=""embedded-data"" data-props=""" & HtmlEncode("{""program"":{""nicoliveProgramId"":""" & l.Id & """,""openTime"":" & openTime & ",""status"":""" & l.Status & """}}") & """></script>")
         sb.Append("<div class=""___comment-data-grid___g1"">")
         SyncLock l.Comments
             For n As Integer = Math.Max(1, l.Comments.Count - 19) To l.Comments.Count
-                sb.Append("<div class=""___table-row___g2""><span class=""___table-cell___g3 comment-number"">" & n & "</span><span class=""___table-cell___g3 comment-text"">" & H(l.Comments(n - 1)) & "</span></div>")
+                sb.Append("<div class=""___table-row___g2""><span class=""___table-cell___g3 comment-number"">" & n & "</span><span class=""___table-cell___g3 comment-text"">" & HtmlEncode(l.Comments(n - 1)) & "</span></div>")
             Next
         End SyncLock
         sb.Append("</div>")
