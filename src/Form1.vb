@@ -87,7 +87,7 @@ Public Class Form1
             If NicoComments.Length > idx Then
                 For i As Integer = idx To NicoComments.Length - 1
                     If NicoComments(i).utime >= checktime Then
-                        log2write(NicoComments(i).Num & " " + (ライブラリ.unix2time(NicoComments(i).utime)).ToString("H:mm:ss") & " " & NicoComments(i).comment)
+                        log2write(NicoComments(i).Num & " " + unix2time(NicoComments(i).utime).ToString("H:mm:ss") & " " & NicoComments(i).comment)
                         NicoLastIndex_Log = i
                     End If
                 Next
@@ -200,7 +200,7 @@ Public Class Form1
     Private Sub Form1_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' A user close from a visible window only minimizes, and Resize then hides it. Closing
         ' while minimized, or for any other reason, shuts down.
-        If close2min = 1 And e.CloseReason.ToString() = "UserClosing" And Me.WindowState <> FormWindowState.Minimized Then
+        If close2min = 1 And e.CloseReason = CloseReason.UserClosing And Me.WindowState <> FormWindowState.Minimized Then
             '閉じるチェック
             e.Cancel = True
             Me.WindowState = FormWindowState.Minimized
@@ -270,7 +270,7 @@ Public Class Form1
                 Dim loca As String = file2str("window_status.txt", "shift_jis")
                 Dim line As String
                 Dim instr As String = loca & vbNewLine
-                line = Instr_pickup(instr, "window_location = ", vbNewLine, 0, Int32.MaxValue).trim()
+                line = Instr_pickup(instr, "window_location = ", vbNewLine, 0, Int32.MaxValue).Trim()
                 If line.Length > 0 Then
                     st = st & "window_location = " & line & vbNewLine
                 End If
@@ -394,9 +394,9 @@ Public Class Form1
                     NicoCommentsBuffer(commentsBufferCount).Num = Val(ss)
                     NicoCommentsBuffer(commentsBufferCount).comment = c
                     Try
-                        NicoCommentsBuffer(commentsBufferCount).utime = Integer.Parse(CStr(Long.Parse(CStr(unixtime)) * 1000 + t.Millisecond - NicoComments_TimeLag))
+                        NicoCommentsBuffer(commentsBufferCount).utime = CInt(CLng(unixtime) * 1000 + t.Millisecond - NicoComments_TimeLag)
                     Catch ex As Exception
-                        NicoCommentsBuffer(commentsBufferCount).utime = unixtime - Math.Ceiling(Integer.Parse(NicoComments_TimeLag) / 1000)
+                        NicoCommentsBuffer(commentsBufferCount).utime = unixtime - Math.Ceiling(NicoComments_TimeLag / 1000)
                     End Try
                     commentsBufferCount += 1
                 End If
@@ -427,7 +427,7 @@ Public Class Form1
     End Sub
 
     Private Sub refresh_UserAgent_auto()
-        Dim tmp As String = GetHttp.get_html_by_HttpWebRequest("http://useragent.example/useragent_firefox.txt", "UTF-8", UserAgent_auto)
+        Dim tmp As String = get_html_by_HttpWebRequest("http://useragent.example/useragent_firefox.txt", "UTF-8", UserAgent_auto)
         tmp = tmp.Trim()
         If tmp.ToLower().IndexOf("gecko") >= 0 Then
             If tmp <> UserAgent_auto Then
@@ -444,8 +444,8 @@ Public Class Form1
         Dim size As System.Drawing.Size = Me.ClientSize
         ' A title change restyles after 5 ticks, about 1 second; a height change restyles on the
         ' next tick.
-        If WebView21.CoreWebView2.DocumentTitle.ToString <> WebView21_title_last Then
-            Dim t As String = WebView21.CoreWebView2.DocumentTitle.ToString.Trim
+        If WebView21.CoreWebView2.DocumentTitle <> WebView21_title_last Then
+            Dim t As String = WebView21.CoreWebView2.DocumentTitle.Trim
             If t.Length = 0 Or t.IndexOf("blank") >= 0 Then t = AppName
             Me.Text = t
             check_WebView21_status_count = 5
@@ -455,7 +455,7 @@ Public Class Form1
             check_WebView21_status_err = 0
         End If
         WebView21_height_last = size.Height
-        WebView21_title_last = WebView21.CoreWebView2.DocumentTitle.ToString()
+        WebView21_title_last = WebView21.CoreWebView2.DocumentTitle
         If check_WebView21_status_count > 0 Then
             check_WebView21_status_count -= 1
             If check_WebView21_status_count = 0 Then
@@ -494,7 +494,7 @@ Public Class Form1
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        Dim script As String = TextBoxScript.Text.ToString.Trim
+        Dim script As String = TextBoxScript.Text.Trim
         If script.Length > 0 Then
             WebView21.ExecuteScriptAsync(script)
             log1write("■実行")
@@ -514,15 +514,10 @@ Public Class Form1
         Dim html As String = ""
         Try
             WebView21.CoreWebView2.Navigate(url)
-            Dim wait_result As Integer = 0
             Await Task.Run(Sub()
                                ' The wait runs off the UI thread, so NavigationCompleted can still
                                ' run on the UI thread and signal it.
-                               If condition.Wait(30000) Then
-                                   wait_result = 1
-                               Else
-                                   wait_result = -1
-                               End If
+                               condition.Wait(30000)
                            End Sub)
             Dim retry_count As Integer = 150
             ' Polls up to 150 times at 100 ms intervals, about 15 seconds, until a closing html
@@ -565,7 +560,7 @@ Public Class Form1
             Dim submit_class As String = ""
             Dim submit_idx As Integer = html.IndexOf("class=\""___submit-button___", textbox_idx)
             ' Takes the button's full class name, which includes a page-generated suffix.
-            If submit_idx > 0 Then submit_class = CStr(Instr_pickup(html, "class=\""", "\""", submit_idx, Int32.MaxValue))
+            If submit_idx > 0 Then submit_class = Instr_pickup(html, "class=\""", "\""", submit_idx, Int32.MaxValue)
             log1write("form_class=" & submit_class)
             If submit_class.Length > 0 Then
                 script += "var cs1 = document.getElementsByName('comment');"

@@ -6,7 +6,6 @@ Module 初期設定
     ''' </summary>
     Function read_ini() As Integer '１を返せば既定の処理終了
         Dim co As Integer = 0
-        Dim v As String = ""
         Dim x() As String = Nothing
 
         F_set_ppath4program()

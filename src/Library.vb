@@ -106,7 +106,7 @@ Module ライブラリ
     ''' Text between findstr and the next endstr; "" when either is missing, endstr lies past
     ''' endpos, or anything throws. "a[b]c" gives b.
     ''' </summary>
-    Function Instr_pickup(ByRef strdat As String, findstr As String, endstr As String, startpos As Integer, Optional endpos As Integer = Integer.MaxValue)
+    Function Instr_pickup(ByRef strdat As String, findstr As String, endstr As String, startpos As Integer, Optional endpos As Integer = Integer.MaxValue) As String
         '２つの文字列の間を抽出して返す
         Dim s As String = ""
         Try
@@ -198,7 +198,6 @@ Module ライブラリ
             s = cut_zm(s, "第")
 
             '全角文字の連なりを1つずつ抜き出していく
-            Dim longreach As Integer = -1
             Dim reachword() As String = Nothing
             Dim i As Integer = -1
             Dim memo_hinsyu As Integer = 0 '前の文字種別

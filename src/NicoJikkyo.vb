@@ -237,10 +237,6 @@ Module モジュール_ニコニコ実況
                         End Select
                     End If
 
-                    Dim kyouchou As String = "　　　　　"
-                    If officialCH(ci).isOfficial = 1 Then
-                        kyouchou &= "【公式】　"
-                    End If
                     msg &= officialCH(ci).jknum & vbTab
                     msg &= officialCH(ci).station_name & vbTab
                     msg &= officialCH(ci).match_keyword & vbTab
@@ -249,7 +245,7 @@ Module モジュール_ニコニコ実況
                     ci += 1
                 End If
             Next
-            log1write((msg).TrimEnd)
+            log1write(msg.TrimEnd)
             ' Fewer than 9 usable rows is reported as an invalid file, but the rows read stay
             ' loaded.
             If ci < 9 Then
@@ -292,7 +288,7 @@ Module モジュール_ニコニコ実況
         Else
             Try
                 Dim lines() As String
-                lines = CType(file2line(ch_fname, "shift_jis"), String())
+                lines = file2line(ch_fname, "shift_jis")
                 If lines IsNot Nothing Then
                     For i = 0 To lines.Length - 1
                         Dim ii As Integer = lines(i).IndexOf(";") 'コメント部分削除

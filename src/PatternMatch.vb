@@ -172,7 +172,7 @@ Friend Module パターンマッチ
         Return s
     End Function
 
-    Public Function M_if_uchikakko(txt As String)
+    Public Function M_if_uchikakko(txt As String) As String()
         Dim uchikakko(2) As String
         uchikakko(0) = ""
         uchikakko(1) = txt

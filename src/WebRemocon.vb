@@ -68,8 +68,7 @@ Public Class WebRemocon
             s = ReadAllTexts(_wwwroot & "\" & "ERROR.html", "UTF-8")
             s = s.Replace("%ERRORTITLE%", title)
             s = s.Replace("%ERRORMESSAGE%", body)
-            Dim iftmp As String = ""
-            s = s.Replace("%ERRORRELOAD%", iftmp)
+            s = s.Replace("%ERRORRELOAD%", "")
         Else
             s = s & "<!doctype html>" & vbCrLf
             s = s & "<html>" & vbCrLf
@@ -103,7 +102,6 @@ Public Class WebRemocon
         End If
         Try
             _isWebStart = True
-            Dim path As String = _wwwroot
             Dim link As String = "http://+:" & _wwwport & "/"
             _listener = New HttpListener()
             _listener.Prefixes.Add(link)
@@ -218,9 +216,6 @@ Public Class WebRemocon
                 Dim AcceptedExt As String = System.IO.Path.GetExtension(accessed_file_path).ToLower()
 
                 If AcceptedExt.IndexOf(".htm") >= 0 Or AcceptedExt = ".json" Then
-                    Dim WI_DO_SOMETHING_and_REFRESH_time As Integer = 0
-                    Dim WI_TVT_POST_CHAT_time As Integer = 0
-                    Dim WI_TVT_GET_NICO_COMMENTS_time As Integer = 0
                     Dim temp As String = HttpUtility.ParseQueryString(request.Url.Query)("temp")
                     If temp Is Nothing Then temp = ""
                     If AcceptedURL.IndexOf("WI_GET_HTML") >= 0 And request.Url.Query.IndexOf("temp=") >= 0 Then
@@ -230,7 +225,6 @@ Public Class WebRemocon
                     Dim whatAreYou_temp As String = ""
                     Dim WI_temp As String = ""
                     Dim WI_NOT_DISPOSE As Integer = 0
-                    Dim WI_FILE_EXISTS As Integer = 0
                     '最初に[WI_]判定
                     If AcceptedURL.IndexOf("/WI_") >= 0 Then
                         whatAreYou_temp = "WI_" & instr_pickup_para(AcceptedURL, "/WI_", ".", 0)
@@ -505,7 +499,7 @@ Public Class WebRemocon
         Dim r As Integer = 0
         Try
             Dim wk As Long = Long.Parse(fsid_str)
-            Dim wk1 As String = SidToJk(Integer.Parse(CStr(wk Mod 65536)), 0)
+            Dim wk1 As String = SidToJk(CInt(wk Mod 65536), 0)
             r = Val(wk1.Replace("jk", ""))
         Catch ex As Exception
             log1write("【エラー】fsid" & fsid_str & "のlongへの変換に失敗しました")
@@ -516,7 +510,6 @@ Public Class WebRemocon
     Public Function websocket_comments_get(jknum As Integer, resID As Integer, NotReturnSameComment As Integer) As String
         Dim ret As String = ""
         Dim Now_cstr As Date = Now
-        Dim now_int As Integer = time2unix(Now_cstr)
         If jknum <> NicoChannel Then
             'チャンネル変更時
             NicoChannel = jknum
