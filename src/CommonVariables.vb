@@ -5,9 +5,9 @@ Module 共通変数
 
     'テスト時の切替スイッチ
     Public debug_mode As Integer = 0
-    'データを開始してから２分で閉じる
+    '1なら×ボタンで閉じずにタスクトレイへ最小化する
     Public close2min As Integer = 1
-    'Tvtomo用のDBに情報があるのに実況が何らかの理由で取得できなかったことを記録する変数
+    'TvtCommentのプロセスが続けて見つからなかった回数（2秒ごとに数える）
     Public TvtCommentProcess_missing_count As Integer = 0
 
     'サーバーurl
